@@ -1776,7 +1776,7 @@ Partial Public Class PCLinkLib_Connect
     ''' Builds the Name/Value rows passed to SaveUserProfile: the current profile's UserNo, then the
     ''' low and high keys for the measure. Returns Nothing for an unlisted measure type.
     ''' </summary>
-    Private Function getUserProfileParameters_TargetRange(ByVal measureType As GetDBData.MeasureType, ByVal lowRang As Integer, ByVal highRange As Integer) As DataTable
+    Friend Function getUserProfileParameters_TargetRange(ByVal measureType As GetDBData.MeasureType, ByVal lowRang As Integer, ByVal highRange As Integer) As DataTable
         Dim data As New DataTable
 
         data.Columns.Add("Name", GetType(String))
