@@ -31,6 +31,8 @@ Public Class UC_Step12
         btn_Next = New Button With {.Text = MainForm.rm.GetString("Next"), .AutoSize = True, .Enabled = False, .Location = New Point(UC_Meter1.Width + 10, 20)}
         Controls.Add(UC_Meter1)
         Controls.Add(btn_Next)
+        ' A port list left without a selection raises no picker event.
+        AddHandler UC_Meter1.cb_comport.SelectedIndexChanged, Sub() checkUI()
     End Sub
 
     ''' <summary>
