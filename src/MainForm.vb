@@ -40,7 +40,7 @@ Public Class MainForm
 
         ' Download page: the meter picker, how many of the last records to read, and the rows read.
         Dim pageDownload As New TabPage(rm.GetString("Download"))
-        DownLoadStep = New UC_Step12(UC_Step12.setMode.download) With {.Dock = DockStyle.Left, .Width = 520}
+        DownLoadStep = New UC_Step12(UC_Step12.setMode.download) With {.Dock = DockStyle.Left, .Width = 600}
         Dim lb_Count As New Label With {.Text = rm.GetString("DownLoad_Count"), .AutoSize = True, .Dock = DockStyle.Left}
         nud_Count = New NumericUpDown With {.Minimum = 1, .Maximum = 1000, .Value = 10, .Dock = DockStyle.Left}
         Dim pnl_Count As New Panel With {.Dock = DockStyle.Top, .Height = 28}

@@ -5,7 +5,7 @@
 Public Class UC_TargetSetting
     Inherits UC_StepPanel
 
-    Friend dgv_Target As DataGridView
+    Friend WithEvents dgv_Target As DataGridView
     Private dt_Target As DataTable
 
     Public Sub New()
@@ -53,6 +53,12 @@ Public Class UC_TargetSetting
         Next
 
         dgv_Target.DataSource = dt_Target
+    End Sub
+
+    ''' <summary>
+    ''' The grid makes its columns again when it is shown, so they are set up after each binding.
+    ''' </summary>
+    Private Sub dgv_Target_DataBindingComplete(sender As Object, e As DataGridViewBindingCompleteEventArgs) Handles dgv_Target.DataBindingComplete
         dgv_Target.Columns("BG_Type").Visible = False
         dgv_Target.Columns("Name").ReadOnly = True
     End Sub
