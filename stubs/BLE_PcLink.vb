@@ -116,9 +116,10 @@ End Namespace
 
 Namespace TeldaLor.BLE_PcLink.Meter.Record
 
+    ' The records and meter information carry the same fields as those of TeldaLor.PcLink.
+
     Public Class MeterInfo
-        Public Property ProjectNo As String
-        Public Property SubModel As String
+        Inherits TeldaLor.PcLink.Meter.Record.MeterInfo
     End Class
 
     Public Enum MeterUserNo
@@ -132,38 +133,27 @@ Namespace TeldaLor.BLE_PcLink.Meter.Record
         AfterMeal
     End Enum
 
-    Public MustInherit Class AbstractRecord
-        Public Property MeasureDateTime As DateTime
-    End Class
+    Public Interface AbstractRecord
+    End Interface
 
     Public Class BloodGlucose
-        Inherits AbstractRecord
-        Public Property Value As Integer
-        Public Property BloodPara1 As BloodParameter1
-        Public Property BloodPara2 As Integer
-        Public Property MeasuredStatus As Integer
+        Inherits TeldaLor.PcLink.Meter.Record.BloodGlucose
+        Implements AbstractRecord
     End Class
 
     Public Class BloodGlucose2in1
-        Inherits AbstractRecord
-        Public Property Glucose As Integer
-        Public Property BloodPara1 As BloodParameter1
-        Public Property BloodPara2 As Integer
-        Public Property MeasuredStatus As Integer
+        Inherits TeldaLor.PcLink.Meter.Record.BloodGlucose2in1
+        Implements AbstractRecord
     End Class
 
     Public Class BloodPressure
-        Inherits AbstractRecord
-        Public Property Systolic As Integer
-        Public Property Diastolic As Integer
-        Public Property Pulse As Integer
+        Inherits TeldaLor.PcLink.Meter.Record.BloodPressure
+        Implements AbstractRecord
     End Class
 
     Public Class Temperature
-        Inherits AbstractRecord
-        Public Property ObjectType As Integer
-        Public Property ObjectTemperature As Double
-        Public Property AmbientTemperature As Double
+        Inherits TeldaLor.PcLink.Meter.Record.Temperature
+        Implements AbstractRecord
     End Class
 
 End Namespace

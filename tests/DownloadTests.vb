@@ -51,6 +51,18 @@ Public Class DownloadTests
     End Sub
 
     <Fact>
+    Public Sub Download_OverBleReadsTheRecordsThroughTheBleMeter()
+        AttachMeter(link:="BLE", port:="C0FFEE000001", records:={Glucose("2026-12-01T08:30:00", 112), Glucose("2026-12-01T08:30:00", 8, slot:=3)})
+        StartProgram()
+        Program.tabControl1.SelectedIndex = 1
+        Application.DoEvents()
+        Program.DownLoadStep.UC_Meter1.cb_Conway.SelectedValue = 3
+        Dim rows As DataTable = Download(10)
+        Assert.Equal({"112", "8"}, {rows.Rows(0)("PValue1"), rows.Rows(0)("SValue1")})
+        Assert.Equal("C0FFEE000001", PublicFunction.dr_Now_UserProfile("MeterBLEMAC"))
+    End Sub
+
+    <Fact>
     Public Sub Download_AnEmptyMeterShowsTheNoDataMessageAndNoRows()
         AttachMeter()
         Assert.Null(Download(10))
