@@ -284,7 +284,6 @@ Partial Public Class PCLinkLib_Connect
                         myMeter = New TeldaLor.PcLink.Meter.Td4222(myConn, 1, 50, 1000, 1)
                         Try
                             ConnectByHID = myMeter.Connect()
-                            ConnectByHID = True
                         Catch ex As Exception
                             ConnectByHID = False
                             myConn.DisconnectMeter()
@@ -603,7 +602,6 @@ Partial Public Class PCLinkLib_Connect
 
                             Try
                                 ConnectByRS232 = myMeter.Connect()
-                                ConnectByRS232 = True
                             Catch ex As Exception
                                 ConnectByRS232 = False
                                 If bIsCable = Connectby.cable Then
@@ -1092,6 +1090,7 @@ Partial Public Class PCLinkLib_Connect
             End If
         Else
             MessageBox.Show(MainForm.Default.rm.GetString("Msg_ComError"), MainForm.APP_Title)
+            R = False
         End If
         disConnect()
         Return R
@@ -1698,6 +1697,7 @@ Partial Public Class PCLinkLib_Connect
             End If
         Else
             MessageBox.Show(MainForm.Default.rm.GetString("Msg_ComError"), MainForm.APP_Title)
+            R = False
         End If
         disConnect()
         Return R

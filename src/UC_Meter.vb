@@ -195,6 +195,7 @@ Public Class UC_Meter
         cb_Conway.DropDownWidth = PublicFunction.getComboboxDropDownWidth(dt_Combo, cb_Conway, grac)
 
         CB_Meter.DropDownWidth = PublicFunction.getComboboxDropDownWidth_1(CB_Meter, grac)
+        grac.Dispose()
         PB_MeterPicture.BackgroundImageLayout = ImageLayout.Stretch
 
         cb_Conway.SelectedValue = Convert.ToInt32(PublicFunction.dr_Now_UserProfile.Item("ConWay").ToString)
@@ -299,6 +300,7 @@ Public Class UC_Meter
         cb_comport.DisplayMember = "Display"
         cb_comport.ValueMember = "Value"
         cb_comport.DropDownWidth = PublicFunction.getComboboxDropDownWidth(dt_Combo, cb_comport, grac)
+        grac.Dispose()
 
         If IsFound = False Then
             lb_NoComMsg.Visible = True
@@ -468,6 +470,7 @@ Public Class UC_Meter
 
             Dim grac As Graphics = Me.CreateGraphics
             cb_UserNo.DropDownWidth = PublicFunction.getComboboxDropDownWidth(dt_Combo, cb_UserNo, grac)
+            grac.Dispose()
         Else
             showUserNo(False)
         End If
@@ -476,6 +479,7 @@ Public Class UC_Meter
         Try
             ' The picture is read from image\<MeterName>.jpg relative to the working folder. Any
             ' failure leaves the box empty with a LightSteelBlue background.
+            If PB_MeterPicture.Image IsNot Nothing Then PB_MeterPicture.Image.Dispose()
             PB_MeterPicture.Image = Image.FromFile("image\" & dr_Meter.Item("MeterName").ToString & ".jpg")
         Catch
 

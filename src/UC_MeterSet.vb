@@ -73,6 +73,7 @@ Public Class UC_MeterSet
         End If
         Dim lgbrush As New System.Drawing.Drawing2D.LinearGradientBrush(ClientRectangle, System.Drawing.Color.White, System.Drawing.Color.SteelBlue, System.Drawing.Drawing2D.LinearGradientMode.Vertical)
         e.Graphics.FillRectangle(lgbrush, ClientRectangle)
+        lgbrush.Dispose()
     End Sub
 
     Private Sub tabControl1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles tabControl1.SelectedIndexChanged

@@ -80,6 +80,12 @@ Public Class DownloadTests
     Public Sub Download_WithoutAMeterShowsTheConnectionError()
         Assert.Null(Download(10))
         Assert.Equal({Text("Msg_ComError")}, Messages)
+        ' A read whose reconnect fails, the meter unplugged after the connection test, reports the failure.
+        AttachMeter()
+        Assert.True(MainForm.PCL_Connect.Connect2Meter("0", "TL4225", PublicFunction.DB_ConWayShow.Cable, ""))
+        IO.File.Delete(MeterFile)
+        Assert.False(MainForm.PCL_Connect.DownLoad_And_ReadTarget(0, 10, Nothing, PublicFunction.DB_ConWayShow.Cable))
+        Assert.False(MainForm.PCL_Connect.DownLoad(0, 10, Nothing, True))
     End Sub
 
     <Fact>
