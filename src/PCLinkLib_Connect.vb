@@ -66,18 +66,12 @@ Partial Public Class PCLinkLib_Connect
         Select Case IsCable
             Case PublicFunction.DB_ConWayShow.Cable
                 bIsCable = Connectby.cable
-                Exit Select
             Case PublicFunction.DB_ConWayShow.V3
                 bIsCable = Connectby.V2_3
-                Exit Select
             Case PublicFunction.DB_ConWayShow.BLE
                 bIsCable = Connectby.BLE
-                Exit Select
-            Case Else
-                Exit Select
         End Select
 
-        Connect2Meter = False
         Connect2Meter = ConnectMeter(sMAC, Meter_ID, Successful_Port)
 
         ' The port is remembered only on success. The HID path never writes Successful_Port, so in
@@ -111,9 +105,7 @@ Partial Public Class PCLinkLib_Connect
                     sMAC = "0"
                 End If
 
-                Dim bResult As Boolean = ConnectByRS232(Integer.Parse(sMAC), Successful_Port)
-
-                Return bResult
+                Return ConnectByRS232(Integer.Parse(sMAC), Successful_Port)
             End If
         ElseIf bIsCable = Connectby.V2_3 Then
 
@@ -124,9 +116,7 @@ Partial Public Class PCLinkLib_Connect
             bIsCable = Connectby.V2_3
             ' sMAC must parse as an integer here. A value of 0 or less scans the Bluetooth COM
             ' ports.
-            Dim bResult As Boolean = ConnectByRS232(Integer.Parse(sMAC), Successful_Port)
-
-            Return bResult
+            Return ConnectByRS232(Integer.Parse(sMAC), Successful_Port)
         Else
             myConn_BLE = Nothing
 
@@ -410,7 +400,7 @@ Partial Public Class PCLinkLib_Connect
         Dim portName As String = "COM" + ComPort.ToString
 
         If ComPort <= 0 Then
-            Dim tmpList As New List(Of String)
+            Dim tmpList As List(Of String)
             If bIsCable = Connectby.cable Then
                 tmpList = PublicFunction.getTeldalor_COM_Port_List()
             Else
@@ -418,7 +408,6 @@ Partial Public Class PCLinkLib_Connect
             End If
 
             Dim intlist As New List(Of Int16)
-            intlist.Clear()
             For Each str As String In tmpList
                 ' Only the digits are kept, so "COM12" gives 12. Entries without digits parse to 0
                 ' and are skipped.
@@ -795,15 +784,12 @@ Partial Public Class PCLinkLib_Connect
 
             If connectBaudRateType = BaudRateType.None Then
                 Dim rate As BaudRateType = BaudRateType.None
-                Dim rates As BaudRateType() = DirectCast([Enum].GetValues(GetType(BaudRateType)), BaudRateType())
-                Dim startIndex As Integer = 0
-                Dim endIndex As Integer = 0
                 sMeterID.ToUpper()
 
                 ' endIndex = 1 limits the search to i = 0 and 1, that is 19200 then 9600. The
                 ' later branches run only if endIndex is raised.
-                startIndex = 0
-                endIndex = 1
+                Dim startIndex As Integer = 0
+                Dim endIndex As Integer = 1
 
                 Try
                     'Search all connections for this meter
@@ -1006,9 +992,8 @@ Partial Public Class PCLinkLib_Connect
     ''' </summary>
     Private Function clearMemory(ByVal UserNo As Byte) As Boolean
         Try
-            Dim bSuccessful As Boolean = False
             Dim port As String = ""
-            bSuccessful = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
+            Dim bSuccessful As Boolean = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
 
             If bSuccessful Then
 
@@ -1056,8 +1041,7 @@ Partial Public Class PCLinkLib_Connect
     Friend Function setTime(ByVal dateTime As DateTime, sMeterID As String) As Boolean
         setTime = False
         Dim port As String = ""
-        Dim bSuccessful As Boolean = False
-        bSuccessful = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
+        Dim bSuccessful As Boolean = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
         If bSuccessful Then
             Try
                 If bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
@@ -1081,8 +1065,7 @@ Partial Public Class PCLinkLib_Connect
     Friend Function DownLoad(ByVal UserNo As Byte, ByVal DataNum As Integer, ByRef DT As DataTable, isCable As Boolean) As Boolean
         Dim R As Boolean = True
         Dim port As String = ""
-        Dim bSuccessful As Boolean = False
-        bSuccessful = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
+        Dim bSuccessful As Boolean = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
         If bSuccessful Then
             DT = getLastNRecord(DataNum, UserNo)
             If DT Is Nothing Then
@@ -1274,7 +1257,6 @@ Partial Public Class PCLinkLib_Connect
                 DownLoadState.ProgressBar1.Maximum = UserRecord
                 '紀錄目前開始下載 幾筆記錄
                 DownLoadState.Show()
-                Dim Nnum As Integer = 0
                 Dim recordIndex As Integer
                 ' i is the user number handed to GetRecord, 1 then 2. recordIndex starts at the
                 ' Integer default 0 for user 1 and is reset for user 2. UserRecord1 is reused as
@@ -1285,7 +1267,6 @@ Partial Public Class PCLinkLib_Connect
                         UserRecord1 = UserRecord2
                     End If
                     While recordIndex < UserRecord1
-                        Nnum += 1
                         DownLoadState.setContent(MainForm.Default.rm.GetString("Download") & "...")
 
                         newRow = dt_DownLoadData.NewRow
@@ -1686,8 +1667,7 @@ Partial Public Class PCLinkLib_Connect
     Friend Function DownLoad_And_ReadTarget(ByVal UserNo As Byte, ByVal DataNum As Integer, ByRef DT As DataTable, ByVal isCable As PublicFunction.DB_ConWayShow) As Boolean
         Dim R As Boolean = True
         Dim port As String = ""
-        Dim bSuccessful As Boolean = False
-        bSuccessful = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
+        Dim bSuccessful As Boolean = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
         If bSuccessful Then
             Call ReadBGTarget_no_Connect()
 
@@ -1710,7 +1690,6 @@ Partial Public Class PCLinkLib_Connect
     ''' </summary>
     Friend Sub ReadBGTarget_no_Connect()
         Dim i As Integer = 0
-        Dim bit As String = PublicFunction.getSoftwareSetting("MPShow")
         Dim bitMPShow As String = Convert.ToString(Convert.ToInt32(PublicFunction.dt_SoftSetting.Rows(0).Item("MPShow").ToString), 2)
         While bitMPShow.Length > 0
             If bitMPShow.Substring(bitMPShow.Length - 1, 1) = "1" Then
@@ -1761,8 +1740,7 @@ Partial Public Class PCLinkLib_Connect
     ''' </summary>
     Friend Function ReadBGTarget() As Boolean
         Dim port As String = ""
-        Dim bSuccessful As Boolean = False
-        bSuccessful = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
+        Dim bSuccessful As Boolean = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
         If bSuccessful Then
             Call ReadBGTarget_no_Connect()
         Else
@@ -1893,89 +1871,68 @@ Partial Public Class PCLinkLib_Connect
             Case GetDBData.MeasureType.Glucose_Gen
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.NoMark
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.NoMark
-                Exit Select
             Case GetDBData.MeasureType.Ketone_Gen
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.NoMark
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.NoMark
-                Exit Select
             Case GetDBData.MeasureType.CHOL_Gen
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.NoMark
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.NoMark
-                Exit Select
             Case GetDBData.MeasureType.UA_Gen
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.NoMark
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.NoMark
-                Exit Select
             Case GetDBData.MeasureType.Lactate_Gen
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.NoMark
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.NoMark
-                Exit Select
             Case GetDBData.MeasureType.Hb_Gen
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.NoMark
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.NoMark
-                Exit Select
             Case GetDBData.MeasureType.HCT_Gen
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.NoMark
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.NoMark
-                Exit Select
 
             Case GetDBData.MeasureType.Glucose_AC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.BeforeMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.BeforeMeal
-                Exit Select
             Case GetDBData.MeasureType.Ketone_AC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.BeforeMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.BeforeMeal
-                Exit Select
             Case GetDBData.MeasureType.CHOL_AC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.BeforeMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.BeforeMeal
-                Exit Select
             Case GetDBData.MeasureType.UA_AC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.BeforeMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.BeforeMeal
-                Exit Select
             Case GetDBData.MeasureType.Lactate_AC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.BeforeMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.BeforeMeal
-                Exit Select
             Case GetDBData.MeasureType.Hb_AC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.BeforeMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.BeforeMeal
-                Exit Select
             Case GetDBData.MeasureType.HCT_AC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.BeforeMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.BeforeMeal
-                Exit Select
 
             Case GetDBData.MeasureType.Glucose_PC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.AfterMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.AfterMeal
-                Exit Select
             Case GetDBData.MeasureType.Ketone_PC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.AfterMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.AfterMeal
-                Exit Select
             Case GetDBData.MeasureType.CHOL_PC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.AfterMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.AfterMeal
-                Exit Select
             Case GetDBData.MeasureType.UA_PC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.AfterMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.AfterMeal
-                Exit Select
             Case GetDBData.MeasureType.Lactate_PC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.AfterMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.AfterMeal
-                Exit Select
             Case GetDBData.MeasureType.Hb_PC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.AfterMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.AfterMeal
-                Exit Select
             Case GetDBData.MeasureType.HCT_PC
                 bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.AfterMeal
                 bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.AfterMeal
-                Exit Select
             Case Else
                 Return PublicFunction.ReadWriteTargetRange.NoSupport
         End Select
@@ -2021,9 +1978,8 @@ Partial Public Class PCLinkLib_Connect
         Try
 
 
-            Dim bSuccessful As Boolean = True
             Dim port As String = ""
-            bSuccessful = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
+            Dim bSuccessful As Boolean = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
             If Not bSuccessful Then
                 MessageBox.Show(MainForm.Default.rm.GetString("Msg_ComError"), MainForm.APP_Title)
             ElseIf bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
