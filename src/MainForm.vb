@@ -64,14 +64,14 @@ Public Class MainForm
         Dim MCI As UC_Step12.SelectMeterConnectInfo = DownLoadStep.getConnectInfo
         Dim port As String = MCI.BLE_MAC_ComPort
         Cursor = Cursors.WaitCursor
-        Dim bFlag As Boolean = PCL_Connect.Connect2Meter(MCI.BLE_MAC_ComPort, MCI.sMeterID, MCI.bisCable, port)
+        Dim bFlag As Boolean = PCL_Connect.Connect2Meter(MCI.BLE_MAC_ComPort, MCI.sMeterID, MCI.conWay, port)
         PCL_Connect.DisConnect2Meter()
         If bFlag Then
             MCI.BLE_MAC_ComPort = port
             PublicFunction.update_Now_UserProfile_MeterConnectInfo(MCI)
             Dim dt As DataTable = Nothing
             ' A multi-user meter reads the slot last chosen in the picker.
-            PCL_Connect.DownLoad_And_ReadTarget(If(MCI.bMultiUser, My.Settings.SUserNo, 0), nud_Count.Value, dt, MCI.bisCable)
+            PCL_Connect.DownLoad_And_ReadTarget(If(MCI.bMultiUser, My.Settings.SUserNo, 0), nud_Count.Value, dt, MCI.conWay)
             dgv_Records.DataSource = dt
         End If
         Cursor = Cursors.Default

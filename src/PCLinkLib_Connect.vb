@@ -32,7 +32,7 @@ Partial Public Class PCLinkLib_Connect
     ''' again. The 4243 case and Case Else in ConnectByRS232 open their links at this rate.
     ''' </summary>
     Private Shared connectBaudRateType As BaudRateType
-    Dim bIsCable As Connectby
+    Dim connectWay As Connectby
     ''' <summary>
     ''' Retry count handed to every serial meter constructor. The USB HID constructors use literal
     ''' values instead.
@@ -58,18 +58,18 @@ Partial Public Class PCLinkLib_Connect
     End Enum
 
     ''' <summary>
-    ''' Maps the caller's connection choice onto bIsCable. Any other value keeps the previous
+    ''' Maps the caller's connection choice onto connectWay. Any other value keeps the previous
     ''' choice, which on a fresh instance is cable, the first member.
     ''' </summary>
-    Friend Function Connect2Meter(ByVal sMAC As String, ByVal Meter_ID As String, ByVal IsCable As PublicFunction.DB_ConWayShow, ByRef Successful_Port As String) As Boolean
+    Friend Function Connect2Meter(ByVal sMAC As String, ByVal Meter_ID As String, ByVal conWay As PublicFunction.DB_ConWayShow, ByRef Successful_Port As String) As Boolean
 
-        Select Case IsCable
+        Select Case conWay
             Case PublicFunction.DB_ConWayShow.Cable
-                bIsCable = Connectby.cable
+                connectWay = Connectby.cable
             Case PublicFunction.DB_ConWayShow.V3
-                bIsCable = Connectby.V2_3
+                connectWay = Connectby.V2_3
             Case PublicFunction.DB_ConWayShow.BLE
-                bIsCable = Connectby.BLE
+                connectWay = Connectby.BLE
         End Select
 
         Connect2Meter = ConnectMeter(sMAC, Meter_ID, Successful_Port)
@@ -83,12 +83,12 @@ Partial Public Class PCLinkLib_Connect
 
 
     ''' <summary>
-    ''' Opens a link for the current bIsCable. Every operation calls this again, reusing the MeterID
-    ''' and port saved by the first call.
+    ''' Opens a link for the current connectWay. Every operation calls this again, reusing the
+    ''' MeterID and port saved by the first call.
     ''' </summary>
     Private Function ConnectMeter(ByVal sMAC As String, ByVal Meter_ID As String, ByRef Successful_Port As String) As Boolean
 
-        If bIsCable = Connectby.cable Then
+        If connectWay = Connectby.cable Then
             ' For an ID of six or more characters, characters 2 to 5 are the model code, so
             ' "AB4225" gives "4225". A shorter ID leaves MeterID unchanged.
             If Meter_ID.Length >= 6 Then
@@ -107,13 +107,13 @@ Partial Public Class PCLinkLib_Connect
 
                 Return ConnectByRS232(Integer.Parse(sMAC), Successful_Port)
             End If
-        ElseIf bIsCable = Connectby.V2_3 Then
+        ElseIf connectWay = Connectby.V2_3 Then
 
             sMeterMAC_ComPort = sMAC
             If Meter_ID.Length >= 6 Then
                 MeterID = Meter_ID.Substring(2, 4)
             End If
-            bIsCable = Connectby.V2_3
+            connectWay = Connectby.V2_3
             ' sMAC must parse as an integer here. A value of 0 or less scans the Bluetooth COM
             ' ports.
             Return ConnectByRS232(Integer.Parse(sMAC), Successful_Port)
@@ -396,12 +396,12 @@ Partial Public Class PCLinkLib_Connect
     Private Function ConnectByRS232(ByVal ComPort As Integer, ByRef Successful_Port As String) As Boolean
         ConnectByRS232 = False
 
-        Dim tempor As Integer = 0
+        Dim portNumber As Integer = 0
         Dim portName As String = "COM" + ComPort.ToString
 
         If ComPort <= 0 Then
             Dim tmpList As List(Of String)
-            If bIsCable = Connectby.cable Then
+            If connectWay = Connectby.cable Then
                 tmpList = PublicFunction.getTeldalor_COM_Port_List()
             Else
                 tmpList = PublicFunction.getBluetooth_COM_Port_List()
@@ -411,9 +411,9 @@ Partial Public Class PCLinkLib_Connect
             For Each str As String In tmpList
                 ' Only the digits are kept, so "COM12" gives 12. Entries without digits parse to 0
                 ' and are skipped.
-                Integer.TryParse(System.Text.RegularExpressions.Regex.Replace(str, "[^0-9]", ""), tempor)
-                If tempor > 0 Then
-                    intlist.Add(CShort(tempor))
+                Integer.TryParse(System.Text.RegularExpressions.Regex.Replace(str, "[^0-9]", ""), portNumber)
+                If portNumber > 0 Then
+                    intlist.Add(CShort(portNumber))
                 End If
             Next
 
@@ -421,7 +421,7 @@ Partial Public Class PCLinkLib_Connect
             intlist.Sort()
 
 
-            If bIsCable = Connectby.cable Then
+            If connectWay = Connectby.cable Then
                 For i As Integer = 0 To intlist.Count - 1
                     portName = "COM" + intlist(i).ToString
                     If connectRS232(portName, MeterID, Connectby.cable) Then
@@ -443,9 +443,9 @@ Partial Public Class PCLinkLib_Connect
             End If
         Else
             Successful_Port = ComPort.ToString
-            ' The field bIsCable is passed as is, so a given port in V2_3 mode opens the Bluetooth
+            ' The field connectWay is passed as is, so a given port in V2_3 mode opens the Bluetooth
             ' serial link.
-            ConnectByRS232 = connectRS232(portName, MeterID, bIsCable)
+            ConnectByRS232 = connectRS232(portName, MeterID, connectWay)
         End If
         If ConnectByRS232 Then
             Try
@@ -453,7 +453,7 @@ Partial Public Class PCLinkLib_Connect
                     ' Only this case and Case Else use the rate found by the probe; the other
                     ' cases fix their own rates.
                     Case "4243" 'BP
-                        If bIsCable = Connectby.cable Then
+                        If connectWay = Connectby.cable Then
                             myRSConn = New RS232Connection(portName, connectBaudRateType)
                             myMeter = New TeldaLor.PcLink.Meter.Td4243(myRSConn, 7, 50, 500, iretry)
                         Else
@@ -466,7 +466,7 @@ Partial Public Class PCLinkLib_Connect
                     Case "4231" 'BP
                         Dim Dev_Connect As Boolean = False
                         Try
-                            If bIsCable = Connectby.cable Then
+                            If connectWay = Connectby.cable Then
                                 myRSConn = ConnectionManager.CreateRS232Connection(portName, BaudRateType.BaudRate9600)
                                 myMeter = MeterManager.GetConnectedMeter(myRSConn)
                             Else
@@ -477,7 +477,7 @@ Partial Public Class PCLinkLib_Connect
                             Dev_Connect = True
                         Catch ex As Exception
                             ConnectByRS232 = False
-                            If bIsCable = Connectby.cable Then
+                            If connectWay = Connectby.cable Then
                                 myRSConn.DisconnectMeter()
                             Else
                                 myRSConn_BT.DisconnectMeter()
@@ -493,7 +493,7 @@ Partial Public Class PCLinkLib_Connect
                                 buf1(4) = &H0
                                 buf1(5) = &H0
                                 buf1(6) = &HA3
-                                If bIsCable = Connectby.cable Then
+                                If connectWay = Connectby.cable Then
                                     myRSConn.SendAndReceive(buf1, 8)
                                 Else
                                     myRSConn_BT.SendAndReceive(buf1, 8)
@@ -502,7 +502,7 @@ Partial Public Class PCLinkLib_Connect
                                 Exit Select
                             Catch ex As Exception
                                 ConnectByRS232 = False
-                                If bIsCable = Connectby.cable Then
+                                If connectWay = Connectby.cable Then
                                     myRSConn.DisconnectMeter()
                                 Else
                                     myRSConn_BT.DisconnectMeter()
@@ -513,7 +513,7 @@ Partial Public Class PCLinkLib_Connect
                         If ConnectByRS232 = False And Dev_Connect = False Then
                             '舊機 baudrate 19200
                             Try
-                                If bIsCable = Connectby.cable Then
+                                If connectWay = Connectby.cable Then
                                     myRSConn = ConnectionManager.CreateRS232Connection(portName, BaudRateType.BaudRate19200)
                                     myMeter = MeterManager.GetConnectedMeter(myRSConn)
                                 Else
@@ -526,7 +526,7 @@ Partial Public Class PCLinkLib_Connect
 
                             Catch ex As Exception
                                 ConnectByRS232 = False
-                                If bIsCable = Connectby.cable Then
+                                If connectWay = Connectby.cable Then
                                     myRSConn.DisconnectMeter()
                                 Else
                                     myRSConn_BT.DisconnectMeter()
@@ -536,7 +536,7 @@ Partial Public Class PCLinkLib_Connect
 
                         If ConnectByRS232 = False Then
                             Try
-                                If bIsCable = Connectby.cable Then
+                                If connectWay = Connectby.cable Then
                                     myRSConn = New RS232Connection(portName, BaudRateType.BaudRate9600)
                                     myMeter = New TeldaLor.PcLink.Meter.Td4243(myRSConn, 7, 50, 500, iretry)
                                 Else
@@ -547,7 +547,7 @@ Partial Public Class PCLinkLib_Connect
                                 ConnectByRS232 = myMeter.Connect()
                             Catch ex As Exception
                                 ConnectByRS232 = False
-                                If bIsCable = Connectby.cable Then
+                                If connectWay = Connectby.cable Then
                                     myRSConn.DisconnectMeter()
                                 Else
                                     myRSConn_BT.DisconnectMeter()
@@ -555,7 +555,7 @@ Partial Public Class PCLinkLib_Connect
                             End Try
                         End If
                     Case "4223" 'BP
-                        If bIsCable = Connectby.cable Then
+                        If connectWay = Connectby.cable Then
                             myRSConn = New RS232Connection(portName, BaudRateType.BaudRate9600)
                             myMeter = New TeldaLor.PcLink.Meter.Td4243(myRSConn, 7, 50, 500, iretry)
                         Else
@@ -566,7 +566,7 @@ Partial Public Class PCLinkLib_Connect
 
                     Case "4225" 'BG
                         Try
-                            If bIsCable = Connectby.cable Then
+                            If connectWay = Connectby.cable Then
                                 myRSConn = New RS232Connection(portName, BaudRateType.BaudRate19200)
                                 myMeter = New TeldaLor.PcLink.Meter.GenBgmMeter(myRSConn)
                             Else
@@ -581,7 +581,7 @@ Partial Public Class PCLinkLib_Connect
                         End Try
 
                         If ConnectByRS232 = False Then
-                            If bIsCable = Connectby.cable Then
+                            If connectWay = Connectby.cable Then
                                 myRSConn = New RS232Connection(portName, BaudRateType.BaudRate9600)
                                 myMeter = New TeldaLor.PcLink.Meter.Td4222(myRSConn, 1, 50, 1000, iretry)
                             Else
@@ -593,7 +593,7 @@ Partial Public Class PCLinkLib_Connect
                                 ConnectByRS232 = myMeter.Connect()
                             Catch ex As Exception
                                 ConnectByRS232 = False
-                                If bIsCable = Connectby.cable Then
+                                If connectWay = Connectby.cable Then
                                     myRSConn.DisconnectMeter()
                                 Else
                                     myRSConn_BT.DisconnectMeter()
@@ -603,7 +603,7 @@ Partial Public Class PCLinkLib_Connect
 
 
                     Case "4227" 'BP
-                        If bIsCable = Connectby.cable Then
+                        If connectWay = Connectby.cable Then
                             myRSConn = New RS232Connection(portName, BaudRateType.BaudRate9600)
                             myMeter = New TeldaLor.PcLink.Meter.Td4227(myRSConn, 7, 50, 500, iretry)
                         Else
@@ -612,7 +612,7 @@ Partial Public Class PCLinkLib_Connect
                         End If
                         ConnectByRS232 = myMeter.Connect()
                     Case "4222", "4209", "4207"
-                        If bIsCable = Connectby.cable Then
+                        If connectWay = Connectby.cable Then
                             myRSConn = New RS232Connection(portName, BaudRateType.BaudRate9600)
                             myMeter = New TeldaLor.PcLink.Meter.Td4222(myRSConn, 1, 50, 1000, iretry)
                         Else
@@ -621,7 +621,7 @@ Partial Public Class PCLinkLib_Connect
                         End If
                         ConnectByRS232 = myMeter.Connect()
                     Case "4238", "4253", "4255"
-                        If bIsCable = Connectby.cable Then
+                        If connectWay = Connectby.cable Then
                             myRSConn = New RS232Connection(portName, BaudRateType.BaudRate19200)
                             myMeter = New TeldaLor.PcLink.Meter.GenBgmMeter(myRSConn, 1, 50, 500, iretry)
                         Else
@@ -637,7 +637,7 @@ Partial Public Class PCLinkLib_Connect
                         ConnectByRS232 = myMeter.Connect()
                     Case "3213", "3215"
                         Try
-                            If bIsCable = Connectby.cable Then
+                            If connectWay = Connectby.cable Then
                                 myRSConn = New RS232Connection(portName, BaudRateType.BaudRate19200)
                                 myMeter = New TeldaLor.PcLink.Meter.Record.Td3213(myRSConn, 7, 50, 500, iretry)
                             Else
@@ -648,7 +648,7 @@ Partial Public Class PCLinkLib_Connect
                             ConnectByRS232 = myMeter.Connect()
                         Catch ex As Exception
                             ConnectByRS232 = False
-                            If bIsCable = Connectby.cable Then
+                            If connectWay = Connectby.cable Then
                                 myRSConn.DisconnectMeter()
                             Else
                                 myRSConn_BT.DisconnectMeter()
@@ -656,7 +656,7 @@ Partial Public Class PCLinkLib_Connect
                         End Try
                         If ConnectByRS232 = False Then
                             Try
-                                If bIsCable = Connectby.cable Then
+                                If connectWay = Connectby.cable Then
                                     myRSConn = New RS232Connection(portName, BaudRateType.BaudRate9600)
                                     myMeter = New TeldaLor.PcLink.Meter.Record.Td3213(myRSConn, 7, 50, 500, iretry)
                                 Else
@@ -667,7 +667,7 @@ Partial Public Class PCLinkLib_Connect
                                 ConnectByRS232 = myMeter.Connect()
                             Catch ex As Exception
                                 ConnectByRS232 = False
-                                If bIsCable = Connectby.cable Then
+                                If connectWay = Connectby.cable Then
                                     myRSConn.DisconnectMeter()
                                 Else
                                     myRSConn_BT.DisconnectMeter()
@@ -675,7 +675,7 @@ Partial Public Class PCLinkLib_Connect
                             End Try
                         End If
                     Case "3128"
-                        If bIsCable = Connectby.cable Then
+                        If connectWay = Connectby.cable Then
                             myRSConn = New RS232Connection(portName, BaudRateType.BaudRate19200)
                             myMeter = New TeldaLor.PcLink.Meter.GenBpmMeter(myRSConn)
                         Else
@@ -685,7 +685,7 @@ Partial Public Class PCLinkLib_Connect
                         ConnectByRS232 = myMeter.Connect()
                     Case "3022", "3018", "3026"
                         Try
-                            If bIsCable = Connectby.cable Then
+                            If connectWay = Connectby.cable Then
                                 myRSConn = ConnectionManager.CreateRS232Connection(portName, BaudRateType.BaudRate19200)
                                 myMeter = New TeldaLor.PcLink.Meter.GenBpmMeter(myRSConn)
                             Else
@@ -699,7 +699,7 @@ Partial Public Class PCLinkLib_Connect
                             ConnectByRS232 = False
                         End Try
                         If ConnectByRS232 = False Then
-                            If bIsCable = Connectby.cable Then
+                            If connectWay = Connectby.cable Then
                                 myRSConn = New RS232Connection(portName, BaudRateType.BaudRate9600)
                                 myMeter = New TeldaLor.PcLink.Meter.Td3018_527(myRSConn, 10, 50, 500, iretry)
                             Else
@@ -712,7 +712,7 @@ Partial Public Class PCLinkLib_Connect
                                 myMeter.GetMemoryData(0, 0)
                             Catch ex As Exception
                                 ConnectByRS232 = False
-                                If bIsCable = Connectby.cable Then
+                                If connectWay = Connectby.cable Then
                                     myRSConn.DisconnectMeter()
                                 Else
                                     myRSConn_BT.DisconnectMeter()
@@ -721,7 +721,7 @@ Partial Public Class PCLinkLib_Connect
                         End If
 
                     Case Else
-                        If bIsCable = Connectby.cable Then
+                        If connectWay = Connectby.cable Then
                             myRSConn = ConnectionManager.CreateRS232Connection(portName, connectBaudRateType)
 
 
@@ -732,7 +732,7 @@ Partial Public Class PCLinkLib_Connect
                         Else
                             '2017/11/21 因為 V3.0 的時候，COM有顯示，但是要連線要2秒才有回應，所以我這邊要中斷讓主程式可以送命令到備快取地方去
                             '等2秒，可以判斷出來，需要跳過這個裝置，改用下一個Port去取連線
-                            If bIsCable = Connectby.V2_3 Then
+                            If connectWay = Connectby.V2_3 Then
                                 System.Threading.Thread.Sleep(iV2_V3_delay)
                             End If
                             myRSConn_BT = ConnectionManager.CreateBTRS232Connection(portName, connectBaudRateType)
@@ -740,7 +740,7 @@ Partial Public Class PCLinkLib_Connect
                             ' This second wait falls between opening the link and
                             ' GetConnectedMeter. With the probe's wait, a V2_3 connect at a
                             ' remembered rate sleeps 1.5 s in all.
-                            If bIsCable = Connectby.V2_3 Then
+                            If connectWay = Connectby.V2_3 Then
                                 System.Threading.Thread.Sleep(iV2_V3_delay)
                             End If
 
@@ -777,7 +777,7 @@ Partial Public Class PCLinkLib_Connect
     ''' rate and clears it on failure. The link is always closed before returning, whether or not it
     ''' connected.
     ''' </summary>
-    Private Function connectRS232(ByVal portName As String, ByVal sMeterID As String, ByVal bIsCable As Connectby) As Boolean
+    Private Function connectRS232(ByVal portName As String, ByVal sMeterID As String, ByVal connectWay As Connectby) As Boolean
         connectRS232 = False
 
         Try
@@ -809,7 +809,7 @@ Partial Public Class PCLinkLib_Connect
                             rate = BaudRateType.None
                         End If
                         'Create a connection object
-                        If bIsCable = Connectby.cable Then
+                        If connectWay = Connectby.cable Then
                             myRSConn = ConnectionManager.CreateRS232Connection(portName, rate)
                             If myRSConn Is Nothing Then
                                 connectRS232 = False
@@ -822,7 +822,7 @@ Partial Public Class PCLinkLib_Connect
                                     Exit For
                                 End If
                             End If
-                        ElseIf bIsCable = Connectby.V2_3 Then
+                        ElseIf connectWay = Connectby.V2_3 Then
                             myRSConn_BT = ConnectionManager.CreateBTRS232Connection(portName, rate)
                             ' The wait comes between opening and ConnectMeter, once for each rate
                             ' tried.
@@ -844,7 +844,7 @@ Partial Public Class PCLinkLib_Connect
                         End If
                     Next
                 Catch ex As Exception
-                    If bIsCable = Connectby.cable Then
+                    If connectWay = Connectby.cable Then
                         If Not myRSConn Is Nothing Then
                             myRSConn.DisconnectMeter()
                         End If
@@ -859,7 +859,7 @@ Partial Public Class PCLinkLib_Connect
                     End If
                 End Try
             Else
-                If bIsCable = Connectby.cable Then
+                If connectWay = Connectby.cable Then
                     myRSConn = ConnectionManager.CreateRS232Connection(portName, connectBaudRateType)
                     If myRSConn Is Nothing Then
                         connectRS232 = False
@@ -875,7 +875,7 @@ Partial Public Class PCLinkLib_Connect
                 Else
                     myRSConn_BT = ConnectionManager.CreateBTRS232Connection(portName, connectBaudRateType)
 
-                    If bIsCable = Connectby.V2_3 Then
+                    If connectWay = Connectby.V2_3 Then
                         System.Threading.Thread.Sleep(iV2_V3_delay)
                     End If
                     If myRSConn_BT Is Nothing Then
@@ -892,7 +892,7 @@ Partial Public Class PCLinkLib_Connect
 
         Catch ex As Exception
             connectRS232 = False
-            If bIsCable = Connectby.cable Then
+            If connectWay = Connectby.cable Then
                 If Not myRSConn Is Nothing Then
                     myRSConn.DisconnectMeter()
                 End If
@@ -909,7 +909,7 @@ Partial Public Class PCLinkLib_Connect
         End Try
         ' The probe link is closed here on every path. ConnectByRS232 opens its own connection for
         ' the meter object.
-        If bIsCable = Connectby.cable Then
+        If connectWay = Connectby.cable Then
             If Not myRSConn Is Nothing Then
                 myRSConn.DisconnectMeter()
             End If
@@ -997,7 +997,7 @@ Partial Public Class PCLinkLib_Connect
 
             If bSuccessful Then
 
-                If bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
+                If connectWay = Connectby.cable OrElse connectWay = Connectby.V2_3 Then
                     Dim muUserNo As TeldaLor.PcLink.Meter.Record.MeterUserNo = UserNo
                     ' Clear all history records in the meter.
                     Dim tmpMeterInfo As TeldaLor.PcLink.Meter.Record.MeterInfo = myMeter.GetMeterInfo
@@ -1044,7 +1044,7 @@ Partial Public Class PCLinkLib_Connect
         Dim bSuccessful As Boolean = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
         If bSuccessful Then
             Try
-                If bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
+                If connectWay = Connectby.cable OrElse connectWay = Connectby.V2_3 Then
                     myMeter.SetDateTime(dateTime)
                 Else
                     myMeter_BLE.SetDateTime(dateTime)
@@ -1086,9 +1086,9 @@ Partial Public Class PCLinkLib_Connect
     ''' </summary>
     Public Function getLastNRecord(ByVal N As Int16, ByVal userNo As Int16) As DataTable
 
-        Dim readRecordtatus As Boolean = True
+        Dim readRecordStatus As Boolean = True
         Dim DownLoadState As New DownLoadState
-        Dim bGetViewData As Boolean = False
+        Dim bTwoUsers As Boolean = False
 
         Dim dt_AllMeter As DataTable = PublicFunction.dt_AllMeter '取出資料庫MeterID-MeterModel資料表
         Dim dt_SoftSetting As DataTable = PublicFunction.dt_SoftSetting '取出Software Setting資料表
@@ -1120,7 +1120,7 @@ Partial Public Class PCLinkLib_Connect
 
             ' Project number and sub-model decide both the limit lookup and the two-user mode
             ' below.
-            If bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
+            If connectWay = Connectby.cable OrElse connectWay = Connectby.V2_3 Then
                 Dim tmpMeterInfo As TeldaLor.PcLink.Meter.Record.MeterInfo = myMeter.GetMeterInfo
                 projectNo = tmpMeterInfo.ProjectNo
                 subModel = tmpMeterInfo.SubModel
@@ -1219,12 +1219,12 @@ Partial Public Class PCLinkLib_Connect
             ' A 3261 meter with sub-model "E" holds two users. Both are read into one table and
             ' userNo is ignored.
             If projectNo = "3261" AndAlso subModel.ToUpper = "E" Then
-                bGetViewData = True
+                bTwoUsers = True
             End If
 
-            If bGetViewData Then
+            If bTwoUsers Then
 
-                If bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
+                If connectWay = Connectby.cable OrElse connectWay = Connectby.V2_3 Then
                     UserRecord1 = myMeter.GetRecordAmount(TeldaLor.PcLink.Meter.Record.MeterUserNo.User1)
                     UserRecord2 = myMeter.GetRecordAmount(TeldaLor.PcLink.Meter.Record.MeterUserNo.User2)
                 Else
@@ -1284,7 +1284,7 @@ Partial Public Class PCLinkLib_Connect
                         newRow.Item("SMeasuredStatus") = 3
 
                         Dim abr As Object
-                        If bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
+                        If connectWay = Connectby.cable OrElse connectWay = Connectby.V2_3 Then
                             ' GetRecord takes the index within one user and the user number 1 or
                             ' 2.
                             abr = myMeter.GetRecord(recordIndex, i)
@@ -1352,10 +1352,10 @@ Partial Public Class PCLinkLib_Connect
                                 newRow.Item("PValue3") = "0"
                                 newRow.Item("PMeterSlotType") = "0"
                             Else
-                                ' readRecordtatus is never set back to True. After one record of
+                                ' readRecordStatus is never set back to True. After one record of
                                 ' an unrecognised type the loop stops with a message, and rows
                                 ' already added are kept.
-                                readRecordtatus = False
+                                readRecordStatus = False
                             End If
                         Else
                             MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
@@ -1364,7 +1364,7 @@ Partial Public Class PCLinkLib_Connect
                             Exit While
                         End If
 
-                        If readRecordtatus Then
+                        If readRecordStatus Then
                             dt_DownLoadData.Rows.Add(newRow)
                         Else
                             MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
@@ -1375,15 +1375,15 @@ Partial Public Class PCLinkLib_Connect
                 Next
 
             Else
-                If bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
+                If connectWay = Connectby.cable OrElse connectWay = Connectby.V2_3 Then
                     UserRecord = myMeter.GetRecordAmount(userNo)
                 Else
                     UserRecord = myMeter_BLE.GetRecordAmount(userNo)
                 End If
 
-                Dim tmp As Integer = UserRecord
-                ' Same rules for a single user. tmp keeps the uncapped count for the merge logic
-                ' below.
+                Dim storedRecords As Integer = UserRecord
+                ' Same rules for a single user. storedRecords keeps the uncapped count for the merge
+                ' logic below.
                 If UserRecord = 0 OrElse UserRecord = &HFFFF Then
                     MessageBox.Show(MainForm.Default.rm.GetString("Msg_NoDataInMeter"), MainForm.APP_Title)
                     Return Nothing
@@ -1397,14 +1397,14 @@ Partial Public Class PCLinkLib_Connect
                 DownLoadState.Owner = Form.ActiveForm
                 DownLoadState.Label1.Text = "abc"
 
-                Dim is_BP_Record_add_temp_bdata As Boolean = False
+                Dim is_extra_record_read As Boolean = False
                 Dim is_BP_Record_add_temp_data As Boolean = False
 
                 ' When the request is capped down to a single record, one extra record is read so
                 ' a reading paired with the next one can still be merged. For example, 10 stored
                 ' with N = 1 reads two records.
-                If Not tmp = UserRecord AndAlso UserRecord = 1 Then
-                    is_BP_Record_add_temp_bdata = True
+                If Not storedRecords = UserRecord AndAlso UserRecord = 1 Then
+                    is_extra_record_read = True
                     UserRecord += 1
                 End If
 
@@ -1431,7 +1431,7 @@ Partial Public Class PCLinkLib_Connect
                     newRow.Item("PMeasuredStatus") = 3
                     newRow.Item("SMeasuredStatus") = 3
 
-                    If bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
+                    If connectWay = Connectby.cable OrElse connectWay = Connectby.V2_3 Then
 
                         ' The index runs from 0 to UserRecord - 1, and userNo passes through
                         ' unchanged.
@@ -1491,14 +1491,14 @@ Partial Public Class PCLinkLib_Connect
                                 newRow.Item("PValue3") = "0"
                                 newRow.Item("PMeterSlotType") = "0"
                             Else
-                                readRecordtatus = False
+                                readRecordStatus = False
                             End If
                         Else
                             MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
                             Exit While
                         End If
 
-                        If readRecordtatus Then
+                        If readRecordStatus Then
                             dt_DownLoadData.Rows.Add(newRow)
                         Else
                             MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
@@ -1527,11 +1527,11 @@ Partial Public Class PCLinkLib_Connect
                                         ' it becomes 100. With 100 stored and N = 80 it would be
                                         ' 160, so it is capped to 100. Once the limit equals the
                                         ' stored total, later merges leave it alone.
-                                        If Not tmp = UserRecord Then
-                                            If Math.Min(tmp, N) * 2 > tmp Then '保存比筆數多（因為溫度跟血壓一起的關係，比如要100筆人數會變50筆的錯誤）
-                                                UserRecord = tmp
+                                        If Not storedRecords = UserRecord Then
+                                            If Math.Min(storedRecords, N) * 2 > storedRecords Then '保存比筆數多（因為溫度跟血壓一起的關係，比如要100筆人數會變50筆的錯誤）
+                                                UserRecord = storedRecords
                                             Else
-                                                UserRecord = Math.Min(tmp, N) * 2
+                                                UserRecord = Math.Min(storedRecords, N) * 2
                                             End If
                                         End If
                                     End If
@@ -1595,14 +1595,14 @@ Partial Public Class PCLinkLib_Connect
                                 newRow.Item("PValue3") = "0"
                                 newRow.Item("PMeterSlotType") = "0"
                             Else
-                                readRecordtatus = False
+                                readRecordStatus = False
                             End If
                         Else
                             MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
                             Exit While
                         End If
 
-                        If readRecordtatus Then
+                        If readRecordStatus Then
                             dt_DownLoadData.Rows.Add(newRow)
                         Else
                             MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
@@ -1621,11 +1621,11 @@ Partial Public Class PCLinkLib_Connect
 
                                         dt_DownLoadData.Rows.RemoveAt(dt_DownLoadData.Rows.Count - 1)
 
-                                        If Not tmp = UserRecord Then
-                                            If Math.Min(tmp, N) * 2 > tmp Then '保存比筆數多（因為溫度跟血壓一起的關係，比如要100筆人數會變50筆的錯誤）
-                                                UserRecord = tmp
+                                        If Not storedRecords = UserRecord Then
+                                            If Math.Min(storedRecords, N) * 2 > storedRecords Then '保存比筆數多（因為溫度跟血壓一起的關係，比如要100筆人數會變50筆的錯誤）
+                                                UserRecord = storedRecords
                                             Else
-                                                UserRecord = Math.Min(tmp, N) * 2
+                                                UserRecord = Math.Min(storedRecords, N) * 2
                                             End If
                                         End If
                                     End If
@@ -1639,7 +1639,7 @@ Partial Public Class PCLinkLib_Connect
                 End While
                 ' The extra record from the single-record case is kept only if it was merged into
                 ' the first row. Otherwise the last row is removed.
-                If is_BP_Record_add_temp_bdata Then
+                If is_extra_record_read Then
                     If Not is_BP_Record_add_temp_data Then
                         dt_DownLoadData.Rows.RemoveAt(dt_DownLoadData.Rows.Count - 1)
                     End If
@@ -1664,7 +1664,7 @@ Partial Public Class PCLinkLib_Connect
     ''' Target ranges are read and saved to the profile first, then records are read on the same
     ''' link. One disConnect at the end closes both.
     ''' </summary>
-    Friend Function DownLoad_And_ReadTarget(ByVal UserNo As Byte, ByVal DataNum As Integer, ByRef DT As DataTable, ByVal isCable As PublicFunction.DB_ConWayShow) As Boolean
+    Friend Function DownLoad_And_ReadTarget(ByVal UserNo As Byte, ByVal DataNum As Integer, ByRef DT As DataTable, ByVal conWay As PublicFunction.DB_ConWayShow) As Boolean
         Dim R As Boolean = True
         Dim port As String = ""
         Dim bSuccessful As Boolean = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
@@ -1715,14 +1715,15 @@ Partial Public Class PCLinkLib_Connect
                     ' Three variants, j = 2, 1, 0, are read for each measure. Each passing read is
                     ' saved to the profile at once; failed reads are skipped without a message.
                     For j As Integer = 2 To 0 Step -1
-                        ' k and ii start at 0 each time and are written only when the read passes.
-                        Dim k As Integer = 0
-                        Dim ii As Integer = 0
+                        ' low and high start at 0 each time and are written only when the read
+                        ' passes.
+                        Dim low As Integer = 0
+                        Dim high As Integer = 0
 
                         Dim m As GetDBData.Meter_Measure = PublicFunction.DB2LocalResource_2(meterMeasure.measureType, j, False)
                         If Not m.Name Is Nothing AndAlso Not m.Name = String.Empty Then
-                            If Me.ReadBGTargetRange(m.measureType, k, ii) = PublicFunction.ReadWriteTargetRange.pass Then
-                                PublicFunction.SaveUserProfile(Me.getUserProfileParameters_TargetRange(m.measureType, k, ii))
+                            If Me.ReadBGTargetRange(m.measureType, low, high) = PublicFunction.ReadWriteTargetRange.pass Then
+                                PublicFunction.SaveUserProfile(Me.getUserProfileParameters_TargetRange(m.measureType, low, high))
 
                             End If
                         End If
@@ -1754,7 +1755,7 @@ Partial Public Class PCLinkLib_Connect
     ''' Builds the Name/Value rows passed to SaveUserProfile: the current profile's UserNo, then the
     ''' low and high keys for the measure. Returns Nothing for an unlisted measure type.
     ''' </summary>
-    Friend Function getUserProfileParameters_TargetRange(ByVal measureType As GetDBData.MeasureType, ByVal lowRang As Integer, ByVal highRange As Integer) As DataTable
+    Friend Function getUserProfileParameters_TargetRange(ByVal measureType As GetDBData.MeasureType, ByVal lowRange As Integer, ByVal highRange As Integer) As DataTable
         Dim data As New DataTable
 
         data.Columns.Add("Name", GetType(String))
@@ -1763,69 +1764,69 @@ Partial Public Class PCLinkLib_Connect
         data.Rows.Add("UserNo", PublicFunction.dr_Now_UserProfile("UserNo").ToString)
         Select Case measureType
             Case GetDBData.MeasureType.Glucose_Gen
-                data.Rows.Add("TargetBG_L", lowRang.ToString)
+                data.Rows.Add("TargetBG_L", lowRange.ToString)
                 data.Rows.Add("TargetBG_U", highRange.ToString)
             Case GetDBData.MeasureType.Ketone_Gen
-                data.Rows.Add("TargetKetone_L", lowRang.ToString)
+                data.Rows.Add("TargetKetone_L", lowRange.ToString)
                 data.Rows.Add("TargetKetone_U", highRange.ToString)
             Case GetDBData.MeasureType.CHOL_Gen
-                data.Rows.Add("TargetCHOL_L", lowRang.ToString)
+                data.Rows.Add("TargetCHOL_L", lowRange.ToString)
                 data.Rows.Add("TargetCHOL_U", highRange.ToString)
             Case GetDBData.MeasureType.UA_Gen
-                data.Rows.Add("TargetUA_L", lowRang.ToString)
+                data.Rows.Add("TargetUA_L", lowRange.ToString)
                 data.Rows.Add("TargetUA_U", highRange.ToString)
             Case GetDBData.MeasureType.Lactate_Gen
-                data.Rows.Add("TargetLAC_L", lowRang.ToString)
+                data.Rows.Add("TargetLAC_L", lowRange.ToString)
                 data.Rows.Add("TargetLAC_U", highRange.ToString)
             Case GetDBData.MeasureType.Hb_Gen
-                data.Rows.Add("TargetHb_L", lowRang.ToString)
+                data.Rows.Add("TargetHb_L", lowRange.ToString)
                 data.Rows.Add("TargetHb_U", highRange.ToString)
             Case GetDBData.MeasureType.HCT_Gen
-                data.Rows.Add("TargetHCT_L", lowRang.ToString)
+                data.Rows.Add("TargetHCT_L", lowRange.ToString)
                 data.Rows.Add("TargetHCT_U", highRange.ToString)
 
             Case GetDBData.MeasureType.Glucose_AC
-                data.Rows.Add("TargetBG_AC_L", lowRang.ToString)
+                data.Rows.Add("TargetBG_AC_L", lowRange.ToString)
                 data.Rows.Add("TargetBG_AC_U", highRange.ToString)
             Case GetDBData.MeasureType.Ketone_AC
-                data.Rows.Add("TargetKetone_AC_L", lowRang.ToString)
+                data.Rows.Add("TargetKetone_AC_L", lowRange.ToString)
                 data.Rows.Add("TargetKetone_AC_U", highRange.ToString)
             Case GetDBData.MeasureType.CHOL_AC
-                data.Rows.Add("TargetCHOL_AC_L", lowRang.ToString)
+                data.Rows.Add("TargetCHOL_AC_L", lowRange.ToString)
                 data.Rows.Add("TargetCHOL_AC_U", highRange.ToString)
             Case GetDBData.MeasureType.UA_AC
-                data.Rows.Add("TargetUA_AC_L", lowRang.ToString)
+                data.Rows.Add("TargetUA_AC_L", lowRange.ToString)
                 data.Rows.Add("TargetUA_AC_U", highRange.ToString)
             Case GetDBData.MeasureType.Lactate_AC
-                data.Rows.Add("TargetLAC_AC_L", lowRang.ToString)
+                data.Rows.Add("TargetLAC_AC_L", lowRange.ToString)
                 data.Rows.Add("TargetLAC_AC_U", highRange.ToString)
             Case GetDBData.MeasureType.Hb_AC
-                data.Rows.Add("TargetHb_AC_L", lowRang.ToString)
+                data.Rows.Add("TargetHb_AC_L", lowRange.ToString)
                 data.Rows.Add("TargetHb_AC_U", highRange.ToString)
             Case GetDBData.MeasureType.HCT_AC
-                data.Rows.Add("TargetHCT_AC_L", lowRang.ToString)
+                data.Rows.Add("TargetHCT_AC_L", lowRange.ToString)
                 data.Rows.Add("TargetHCT_AC_U", highRange.ToString)
 
             Case GetDBData.MeasureType.Glucose_PC
-                data.Rows.Add("TargetBG_PC_L", lowRang.ToString)
+                data.Rows.Add("TargetBG_PC_L", lowRange.ToString)
                 data.Rows.Add("TargetBG_PC_U", highRange.ToString)
             Case GetDBData.MeasureType.Ketone_PC
-                data.Rows.Add("TargetKetone_PC_L", lowRang.ToString)
+                data.Rows.Add("TargetKetone_PC_L", lowRange.ToString)
                 data.Rows.Add("TargetKetone_PC_U", highRange.ToString)
             Case GetDBData.MeasureType.CHOL_PC
-                data.Rows.Add("TargetCHOL_PC_L", lowRang.ToString)
+                data.Rows.Add("TargetCHOL_PC_L", lowRange.ToString)
                 data.Rows.Add("TargetCHOL_PC_U", highRange.ToString)
             Case GetDBData.MeasureType.UA_PC
-                data.Rows.Add("TargetUA_PC_L", lowRang.ToString)
+                data.Rows.Add("TargetUA_PC_L", lowRange.ToString)
                 data.Rows.Add("TargetUA_PC_U", highRange.ToString)
             Case GetDBData.MeasureType.Lactate_PC
-                data.Rows.Add("TargetLAC_PC_L", lowRang.ToString)
+                data.Rows.Add("TargetLAC_PC_L", lowRange.ToString)
                 data.Rows.Add("TargetLAC_PC_U", highRange.ToString)
             Case GetDBData.MeasureType.Hb_PC
-                data.Rows.Add("TargetHb_PC_L", lowRang.ToString)
+                data.Rows.Add("TargetHb_PC_L", lowRange.ToString)
                 data.Rows.Add("TargetHb_PC_U", highRange.ToString)
             Case GetDBData.MeasureType.HCT_PC
-                data.Rows.Add("TargetHCT_PC_L", lowRang.ToString)
+                data.Rows.Add("TargetHCT_PC_L", lowRange.ToString)
                 data.Rows.Add("TargetHCT_PC_U", highRange.ToString)
             Case Else
                 Return Nothing
@@ -1840,7 +1841,7 @@ Partial Public Class PCLinkLib_Connect
     ''' </summary>
     Private Function ReadBGTargetRange(ByVal measureType As GetDBData.MeasureType, ByRef lowValue As Integer, ByRef HighValue As Integer) As PublicFunction.ReadWriteTargetRange
         Dim bSupport As Boolean = True
-        If bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
+        If connectWay = Connectby.cable OrElse connectWay = Connectby.V2_3 Then
             Dim tmpMeterInfo As TeldaLor.PcLink.Meter.Record.MeterInfo = myMeter.GetMeterInfo
             If Not tmpMeterInfo.ProjectNo.StartsWith("4") Then
                 bSupport = False
@@ -1940,7 +1941,7 @@ Partial Public Class PCLinkLib_Connect
         Dim high As Integer = 0
         Dim bStatus As Boolean = False
         Try
-            If bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
+            If connectWay = Connectby.cable OrElse connectWay = Connectby.V2_3 Then
                 bStatus = DirectCast(myMeter, TeldaLor.PcLink.Meter.GenBgmMeter).ReadBGTargetRange(bp1, low, high)
             Else
                 bStatus = DirectCast(myMeter_BLE, TeldaLor.BLE_PcLink.Meter.GenBgmMeter).ReadBGTargetRange(bp1_BLE, low, high)
@@ -1974,7 +1975,7 @@ Partial Public Class PCLinkLib_Connect
     ''' occurs. Returns 2 when the connection fails, the project number does not start with "4", or
     ''' the meter raises NotSupportCommand.
     ''' </summary>
-    Friend Function setTaregt(ByVal DT As DataTable) As Integer
+    Friend Function setTarget(ByVal DT As DataTable) As Integer
         Try
 
 
@@ -1982,7 +1983,7 @@ Partial Public Class PCLinkLib_Connect
             Dim bSuccessful As Boolean = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
             If Not bSuccessful Then
                 MessageBox.Show(MainForm.Default.rm.GetString("Msg_ComError"), MainForm.APP_Title)
-            ElseIf bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
+            ElseIf connectWay = Connectby.cable OrElse connectWay = Connectby.V2_3 Then
                 Dim tmpMeterInfo = myMeter.GetMeterInfo
                 If Not tmpMeterInfo.ProjectNo.StartsWith("4") Then
                     bSuccessful = False
@@ -2000,7 +2001,7 @@ Partial Public Class PCLinkLib_Connect
             End If
 
             If bSuccessful Then
-                Dim Take_Time As New List(Of Boolean)
+                Dim writeResults As New List(Of Boolean)
                 For i As Integer = 0 To DT.Rows.Count - 1
                     Dim dr As DataRow = DT.Rows(i)
                     Dim bp1 As TeldaLor.PcLink.Meter.Record.BloodParameter1
@@ -2028,22 +2029,22 @@ Partial Public Class PCLinkLib_Connect
                             Continue For
                     End Select
 
-                    If bIsCable = Connectby.cable OrElse bIsCable = Connectby.V2_3 Then
+                    If connectWay = Connectby.cable OrElse connectWay = Connectby.V2_3 Then
                         ' Every row is written even after a failure; the results are combined
                         ' afterwards.
-                        Take_Time.Add(DirectCast(myMeter, TeldaLor.PcLink.Meter.GenBgmMeter).WriteBGTargetRange(bp1, low, high))
+                        writeResults.Add(DirectCast(myMeter, TeldaLor.PcLink.Meter.GenBgmMeter).WriteBGTargetRange(bp1, low, high))
                     Else
-                        Take_Time.Add(DirectCast(myMeter_BLE, TeldaLor.BLE_PcLink.Meter.GenBgmMeter).WriteBGTargetRange(bp1_BLE, low, high))
+                        writeResults.Add(DirectCast(myMeter_BLE, TeldaLor.BLE_PcLink.Meter.GenBgmMeter).WriteBGTargetRange(bp1_BLE, low, high))
                     End If
 
                 Next
 
-                For j = 0 To Take_Time.Count - 1
-                    bSuccessful = bSuccessful AndAlso Take_Time(j)
+                For j = 0 To writeResults.Count - 1
+                    bSuccessful = bSuccessful AndAlso writeResults(j)
                 Next
                 ' An empty result list counts as failure, so a table with no usable rows returns
                 ' 0.
-                If Take_Time.Count = 0 Then
+                If writeResults.Count = 0 Then
                     bSuccessful = False
                 End If
             End If

@@ -90,8 +90,8 @@ Public Class PublicFunction
         For Each row As DataRow In dt_AllMeter.Rows
             If row("MeterID").ToString = MCI.sMeterID Then dt.Rows.Add("MeterNo", row("AutoNo").ToString)
         Next
-        dt.Rows.Add("ConWay", CInt(MCI.bisCable).ToString)
-        dt.Rows.Add(If(MCI.bisCable = DB_ConWayShow.Cable, "MeterComPort", "MeterBLEMAC"), MCI.BLE_MAC_ComPort)
+        dt.Rows.Add("ConWay", CInt(MCI.conWay).ToString)
+        dt.Rows.Add(If(MCI.conWay = DB_ConWayShow.Cable, "MeterComPort", "MeterBLEMAC"), MCI.BLE_MAC_ComPort)
         SaveUserProfile(dt)
     End Sub
 

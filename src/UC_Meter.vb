@@ -345,10 +345,10 @@ Public Class UC_Meter
 
             Case PublicFunction.DB_ConWayShow.BLE
                 For Each item In MainForm.BLE_win.Find_BLE_Devices
-                    oldFoundedBLE_MAC.Add(item.MAC.ToUpper)
+                    newFoundedBLE_MAC.Add(item.MAC.ToUpper)
                 Next
                 For Each item In BLE_List
-                    newFoundedBLE_MAC.Add(item.MAC.ToUpper)
+                    oldFoundedBLE_MAC.Add(item.MAC.ToUpper)
                 Next
 
         End Select
@@ -394,10 +394,10 @@ Public Class UC_Meter
                     lb_NoComMsg.Visible = True
                     Exit Sub
                 Else
-                    Dim tmp As String = cb_comport.SelectedValue.ToString
+                    Dim sMAC As String = cb_comport.SelectedValue.ToString
                     ' A MAC here is 12 characters. A longer value, or the all-zero value that
                     ' getParameter stores for cable, is shown as "no device".
-                    If tmp.Length > "000000000000".Length OrElse tmp = "000000000000" Then
+                    If sMAC.Length > "000000000000".Length OrElse sMAC = "000000000000" Then
                         cb_comport.Visible = False
                         lb_comport.Visible = False
                         lb_BLE_MAC.Visible = False
@@ -435,8 +435,7 @@ Public Class UC_Meter
             End If
         Next
 
-        Dim Users As Integer = 0
-        Users = Convert.ToInt16(dr_Meter.Item("UserNo").ToString)
+        Dim Users As Integer = Convert.ToInt16(dr_Meter.Item("UserNo").ToString)
 
         bMultiUser = False
         ' More than one user means a slot must be chosen, e.g. 4 gives "User 1".."User 4" with
@@ -494,11 +493,11 @@ Public Class UC_Meter
 #End Region
 
 #Region "Check / get parameter result"
-    Friend Delegate Sub returnEvent(ByVal tmp As String, ByVal bMultiUser As Boolean, ByVal Meter_AutoNo As String)
+    Friend Delegate Sub returnEvent(ByVal sMeterID As String, ByVal bMultiUser As Boolean, ByVal Meter_AutoNo As String)
     Friend Event rtEvent_MeterID As returnEvent
-    Friend Delegate Sub returnEvent2(ByVal bIsCable As PublicFunction.DB_ConWayShow, ByVal iCOM As Integer)
+    Friend Delegate Sub returnEvent2(ByVal conWay As PublicFunction.DB_ConWayShow, ByVal iCOM As Integer)
     Friend Event rtEvent_CONNECT As returnEvent2
-    Friend Delegate Sub returnEvent_BLE(ByVal bIsCable As PublicFunction.DB_ConWayShow, ByVal MAC As String)
+    Friend Delegate Sub returnEvent_BLE(ByVal conWay As PublicFunction.DB_ConWayShow, ByVal MAC As String)
     Friend Event rtEvent_CONNECT_BLE As returnEvent_BLE
     ''' <summary>
     ''' Returns 0 when ready, 1 when no connection type is chosen, and 2 when the visible port list
@@ -519,9 +518,9 @@ Public Class UC_Meter
         dt_Parameter.Columns.Add("Name", GetType(String))
         dt_Parameter.Columns.Add("Value", GetType(String))
 
-        Dim DT As String() = CB_Meter.Tag
+        Dim meterAutoNo As String() = CB_Meter.Tag
 
-        dt_Parameter.Rows.Add("MeterNo", DT(CB_Meter.SelectedIndex))
+        dt_Parameter.Rows.Add("MeterNo", meterAutoNo(CB_Meter.SelectedIndex))
 
         If bMultiUser Then
             ' The slot is saved as SelectedIndex + 1. Values other than MeterNo and MeterComPort

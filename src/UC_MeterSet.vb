@@ -5,7 +5,7 @@ Public Class UC_MeterSet
     ''' </summary>
     Private iStep As Integer = 1
     Private sMeterID As String = ""
-    Private sMaterMAC_ComPort As String = ""
+    Private sMeterMAC_ComPort As String = ""
     Private bMultiUser As Boolean
     Dim Tab1_uc_Step12 As UC_Step12
     Dim Tab2_uc_Step12 As UC_Step12
@@ -101,16 +101,16 @@ Public Class UC_MeterSet
                 Case 2
                     Dim MCI As UC_Step12.SelectMeterConnectInfo = Tab1_uc_Step12.getConnectInfo
                     sMeterID = MCI.sMeterID
-                    sMaterMAC_ComPort = MCI.BLE_MAC_ComPort
+                    sMeterMAC_ComPort = MCI.BLE_MAC_ComPort
 
                     bMultiUser = MCI.bMultiUser
-                    ' TestConnectMeter reads sMeterID and sMaterMAC_ComPort, so both must be set
-                    ' first. It also receives sMaterMAC_ComPort ByRef and overwrites it with the
+                    ' TestConnectMeter reads sMeterID and sMeterMAC_ComPort, so both must be set
+                    ' first. It also receives sMeterMAC_ComPort ByRef and overwrites it with the
                     ' port or address that actually answered.
-                    If TestConnectMeter(MCI.bisCable, sMaterMAC_ComPort) = True Then
+                    If TestConnectMeter(MCI.conWay, sMeterMAC_ComPort) = True Then
                         ' The working port goes back into MCI before saving, so the profile stores
                         ' the port that connected, not the one that was picked.
-                        MCI.BLE_MAC_ComPort = sMaterMAC_ComPort
+                        MCI.BLE_MAC_ComPort = sMeterMAC_ComPort
                         PublicFunction.update_Now_UserProfile_MeterConnectInfo(MCI)
                         MessageBox.Show(MainForm.rm.GetString("Msg_ComOK"), MainForm.APP_Title)
                         Me.TabPage1.Controls.Remove(Tab1_uc_Step12)
@@ -146,11 +146,11 @@ Public Class UC_MeterSet
                 Case 2
                     Dim MCI As UC_Step12.SelectMeterConnectInfo = Tab2_uc_Step12.getConnectInfo
                     sMeterID = MCI.sMeterID
-                    sMaterMAC_ComPort = MCI.BLE_MAC_ComPort
+                    sMeterMAC_ComPort = MCI.BLE_MAC_ComPort
 
                     bMultiUser = MCI.bMultiUser
-                    If TestConnectMeter(MCI.bisCable, sMaterMAC_ComPort) = True Then
-                        MCI.BLE_MAC_ComPort = sMaterMAC_ComPort
+                    If TestConnectMeter(MCI.conWay, sMeterMAC_ComPort) = True Then
+                        MCI.BLE_MAC_ComPort = sMeterMAC_ComPort
 
 
                         PublicFunction.update_Now_UserProfile_MeterConnectInfo(MCI)
@@ -180,11 +180,11 @@ Public Class UC_MeterSet
                 Case 2
                     Dim MCI As UC_Step12.SelectMeterConnectInfo = Tab3_uc_Step12.getConnectInfo
                     sMeterID = MCI.sMeterID
-                    sMaterMAC_ComPort = MCI.BLE_MAC_ComPort
+                    sMeterMAC_ComPort = MCI.BLE_MAC_ComPort
 
                     bMultiUser = MCI.bMultiUser
-                    If TestConnectMeter(MCI.bisCable, sMaterMAC_ComPort) = True Then
-                        MCI.BLE_MAC_ComPort = sMaterMAC_ComPort
+                    If TestConnectMeter(MCI.conWay, sMeterMAC_ComPort) = True Then
+                        MCI.BLE_MAC_ComPort = sMeterMAC_ComPort
 
                         PublicFunction.update_Now_UserProfile_MeterConnectInfo(MCI)
                         MessageBox.Show(MainForm.rm.GetString("Msg_ComOK"), MainForm.APP_Title)
@@ -225,20 +225,20 @@ Public Class UC_MeterSet
     End Sub
 
     ''' <summary>
-    ''' 0 Fill
+    ''' 0 Fail
     ''' 1 OK
     ''' 2 No Support
     ''' </summary>
     Private Function SetTarget(DT As DataTable) As Integer
         Me.Cursor = Cursors.WaitCursor
-        Dim bFlag As Integer = MainForm.PCL_Connect.setTaregt(DT)
+        Dim iFlag As Integer = MainForm.PCL_Connect.setTarget(DT)
         Me.Cursor = Cursors.Default
-        Return bFlag
+        Return iFlag
     End Function
 
-    Private Function TestConnectMeter(ByVal bIsCable As PublicFunction.DB_ConWayShow, ByRef Successful_Port As String) As Boolean
+    Private Function TestConnectMeter(ByVal conWay As PublicFunction.DB_ConWayShow, ByRef Successful_Port As String) As Boolean
         Me.Cursor = Cursors.WaitCursor
-        Dim bFlag As Boolean = MainForm.PCL_Connect.Connect2Meter(sMaterMAC_ComPort, sMeterID, bIsCable, Successful_Port)
+        Dim bFlag As Boolean = MainForm.PCL_Connect.Connect2Meter(sMeterMAC_ComPort, sMeterID, conWay, Successful_Port)
         ' The meter is disconnected right after the test, so this call only checks that the meter
         ' can be reached.
         MainForm.PCL_Connect.DisConnect2Meter()

@@ -17,7 +17,7 @@ Public Class UC_Step12
         Public sMeterID As String
         Public BLE_MAC_ComPort As String
         Public bMultiUser As Boolean
-        Public bisCable As PublicFunction.DB_ConWayShow
+        Public conWay As PublicFunction.DB_ConWayShow
     End Structure
 
     Friend Event rtEvent_Button(ByVal bAdd As Boolean)
@@ -51,20 +51,20 @@ Public Class UC_Step12
         btn_Next.Enabled = UC_Meter1.checkUIbySave() = 0
     End Sub
 
-    Private Sub UC_Meter1_rtEvent_MeterID(ByVal tmp As String, ByVal bMultiUser As Boolean, ByVal Meter_AutoNo As String) Handles UC_Meter1.rtEvent_MeterID
-        MCI.sMeterID = tmp
+    Private Sub UC_Meter1_rtEvent_MeterID(ByVal sMeterID As String, ByVal bMultiUser As Boolean, ByVal Meter_AutoNo As String) Handles UC_Meter1.rtEvent_MeterID
+        MCI.sMeterID = sMeterID
         MCI.bMultiUser = bMultiUser
         checkUI()
     End Sub
 
-    Private Sub UC_Meter1_rtEvent_CONNECT(ByVal bIsCable As PublicFunction.DB_ConWayShow, ByVal iCOM As Integer) Handles UC_Meter1.rtEvent_CONNECT
-        MCI.bisCable = bIsCable
+    Private Sub UC_Meter1_rtEvent_CONNECT(ByVal conWay As PublicFunction.DB_ConWayShow, ByVal iCOM As Integer) Handles UC_Meter1.rtEvent_CONNECT
+        MCI.conWay = conWay
         MCI.BLE_MAC_ComPort = iCOM.ToString
         checkUI()
     End Sub
 
-    Private Sub UC_Meter1_rtEvent_CONNECT_BLE(ByVal bIsCable As PublicFunction.DB_ConWayShow, ByVal MAC As String) Handles UC_Meter1.rtEvent_CONNECT_BLE
-        MCI.bisCable = bIsCable
+    Private Sub UC_Meter1_rtEvent_CONNECT_BLE(ByVal conWay As PublicFunction.DB_ConWayShow, ByVal MAC As String) Handles UC_Meter1.rtEvent_CONNECT_BLE
+        MCI.conWay = conWay
         MCI.BLE_MAC_ComPort = MAC
         checkUI()
     End Sub

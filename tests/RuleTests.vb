@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The rules the jobs rest on: the profile store, the serial port lists, the measure mapping, the
-''' connection fallbacks and setTaregt's BG_Type mapping and results.
+''' connection fallbacks and setTarget's BG_Type mapping and results.
 ''' </summary>
 Public Class RuleTests
     Inherits ProgramTest
@@ -92,17 +92,17 @@ Public Class RuleTests
         targets.Rows.Add("26", "50", "60")
         AttachMeter()
         Assert.True(MainForm.PCL_Connect.Connect2Meter("0", "TL4225", PublicFunction.DB_ConWayShow.Cable, ""))
-        Assert.Equal(1, MainForm.PCL_Connect.setTaregt(targets))
+        Assert.Equal(1, MainForm.PCL_Connect.setTarget(targets))
         Assert.Equal({"NoMark 10 20", "BeforeMeal 30 40", "AfterMeal 50 60"}, MeterState.Element("Targets").Elements.Select(Function(t) t.@Slot & " " & t.@Low & " " & t.@High))
 
         Dim unusable As DataTable = targets.Clone
         unusable.Rows.Add("5", "1", "2")
-        Assert.Equal(0, MainForm.PCL_Connect.setTaregt(unusable))
+        Assert.Equal(0, MainForm.PCL_Connect.setTarget(unusable))
         AttachMeter(targetCommands:=False)
-        Assert.Equal(2, MainForm.PCL_Connect.setTaregt(targets))
+        Assert.Equal(2, MainForm.PCL_Connect.setTarget(targets))
         AttachMeter(projectNo:="3261")
         Assert.True(MainForm.PCL_Connect.Connect2Meter("0", "TL3261", PublicFunction.DB_ConWayShow.Cable, ""))
-        Assert.Equal(2, MainForm.PCL_Connect.setTaregt(targets))
+        Assert.Equal(2, MainForm.PCL_Connect.setTarget(targets))
     End Sub
 
 End Class
