@@ -2016,13 +2016,16 @@ Partial Public Class PCLinkLib_Connect
                     ' BeforeMeal and 17 + 3k AfterMeal. Rows with other codes are skipped and not
                     ' counted.
                     Select Case BG_Type
-                        Case 15, 18, 21, 24, 27, 30, 33
+                        Case GetDBData.MeasureType.Glucose_Gen, GetDBData.MeasureType.Ketone_Gen, GetDBData.MeasureType.CHOL_Gen, GetDBData.MeasureType.UA_Gen,
+                             GetDBData.MeasureType.Lactate_Gen, GetDBData.MeasureType.Hb_Gen, GetDBData.MeasureType.HCT_Gen
                             bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.NoMark
                             bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.NoMark
-                        Case 16, 19, 22, 25, 28, 31, 34
+                        Case GetDBData.MeasureType.Glucose_AC, GetDBData.MeasureType.Ketone_AC, GetDBData.MeasureType.CHOL_AC, GetDBData.MeasureType.UA_AC,
+                             GetDBData.MeasureType.Lactate_AC, GetDBData.MeasureType.Hb_AC, GetDBData.MeasureType.HCT_AC
                             bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.BeforeMeal
                             bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.BeforeMeal
-                        Case 17, 20, 23, 26, 29, 32, 35
+                        Case GetDBData.MeasureType.Glucose_PC, GetDBData.MeasureType.Ketone_PC, GetDBData.MeasureType.CHOL_PC, GetDBData.MeasureType.UA_PC,
+                             GetDBData.MeasureType.Lactate_PC, GetDBData.MeasureType.Hb_PC, GetDBData.MeasureType.HCT_PC
                             bp1 = TeldaLor.PcLink.Meter.Record.BloodParameter1.AfterMeal
                             bp1_BLE = TeldaLor.BLE_PcLink.Meter.Record.BloodParameter1.AfterMeal
                         Case Else

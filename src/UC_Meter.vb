@@ -168,19 +168,19 @@ Public Class UC_Meter
 
         dr_ConWay = dt_Combo.NewRow
         dr_ConWay.Item("Display") = MainForm.rm.GetString("Conway_Wired")
-        ' getParameter treats value 1 as the cable choice. These numbers are also cast to
-        ' DB_ConWayShow, so they must stay in step with it.
-        dr_ConWay.Item("Value") = 1
+        ' The values are read back as DB_ConWayShow, and getParameter treats Cable as the cable
+        ' choice.
+        dr_ConWay.Item("Value") = PublicFunction.DB_ConWayShow.Cable
         dt_Combo.Rows.Add(dr_ConWay)
 
         dr_ConWay = dt_Combo.NewRow
         dr_ConWay.Item("Display") = MainForm.rm.GetString("Conway_Wireless_v3")
-        dr_ConWay.Item("Value") = 2
+        dr_ConWay.Item("Value") = PublicFunction.DB_ConWayShow.V3
         dt_Combo.Rows.Add(dr_ConWay)
 
         dr_ConWay = dt_Combo.NewRow
         dr_ConWay.Item("Display") = MainForm.rm.GetString("Conway_Wireless")
-        dr_ConWay.Item("Value") = 3
+        dr_ConWay.Item("Value") = PublicFunction.DB_ConWayShow.BLE
         dt_Combo.Rows.Add(dr_ConWay)
 
         ' Suppresses cb_Conway_SelectedIndexChanged while the data source is bound and the saved
@@ -530,7 +530,7 @@ Public Class UC_Meter
 
         dt_Parameter.Rows.Add("ConWay", "'" & cb_Conway.SelectedValue.ToString & "'")
 
-        If cb_Conway.SelectedValue.ToString = 1.ToString Then
+        If cb_Conway.SelectedValue.ToString = CInt(PublicFunction.DB_ConWayShow.Cable).ToString Then
             ' Cable stores port 0 and the all-zero MAC. Other ways store the selected combo value,
             ' which may be a COM number, "0" or a MAC.
             dt_Parameter.Rows.Add("MeterComPort", "0")
