@@ -1720,7 +1720,7 @@ Partial Public Class PCLinkLib_Connect
                         Dim low As Integer = 0
                         Dim high As Integer = 0
 
-                        Dim m As GetDBData.Meter_Measure = PublicFunction.DB2LocalResource_2(meterMeasure.measureType, j, False)
+                        Dim m As GetDBData.Meter_Measure = PublicFunction.DB2LocalResource_Variant(meterMeasure.measureType, j, False)
                         If Not m.Name Is Nothing AndAlso Not m.Name = String.Empty Then
                             If Me.ReadBGTargetRange(m.measureType, low, high) = PublicFunction.ReadWriteTargetRange.pass Then
                                 PublicFunction.SaveUserProfile(Me.getUserProfileParameters_TargetRange(m.measureType, low, high))

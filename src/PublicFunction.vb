@@ -105,7 +105,7 @@ Public Class PublicFunction
     ''' <summary>
     ''' The width of the widest item, never narrower than the combo.
     ''' </summary>
-    Public Shared Function getComboboxDropDownWidth_1(ByVal cb As ComboBox, ByVal g As Graphics) As Integer
+    Public Shared Function getComboboxDropDownWidth(ByVal cb As ComboBox, ByVal g As Graphics) As Integer
         Return getWidestText(cb.Items.Cast(Of Object).Select(Function(item) item.ToString), cb, g)
     End Function
 
@@ -162,7 +162,7 @@ Public Class PublicFunction
     ''' Variant j of a measure: 0 no mark (_Gen), 1 before meal (_AC), 2 after meal (_PC). With
     ''' bShowVariant the Name also says which variant.
     ''' </summary>
-    Public Shared Function DB2LocalResource_2(ByVal type As GetDBData.MeasureType, ByVal j As Integer, ByVal bShowVariant As Boolean) As GetDBData.Meter_Measure
+    Public Shared Function DB2LocalResource_Variant(ByVal type As GetDBData.MeasureType, ByVal j As Integer, ByVal bShowVariant As Boolean) As GetDBData.Meter_Measure
         Dim m As GetDBData.Meter_Measure = DB2LocalResource("MPShow", type)
         If String.IsNullOrEmpty(m.Name) OrElse j < 0 OrElse j > 2 Then Return New GetDBData.Meter_Measure With {.Name = String.Empty}
         m.measureType = GetDBData.MeasureType.Glucose_Gen + 3 * type + j

@@ -117,10 +117,10 @@ Public Class UC_Meter
 
     Private Sub UC_Meter_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         UI_setup(ShowPicture)
-        UC_Meter_Load_1()
+        loadFromProfile()
     End Sub
 
-    Friend Sub UC_Meter_Load_1()
+    Friend Sub loadFromProfile()
         cb_comport.Visible = False
         CB_Meter.Items.Clear()
         Label3.Text = MainForm.rm.GetString("DownLoad_Step2_Meter")
@@ -194,7 +194,7 @@ Public Class UC_Meter
         Dim grac As Graphics = Me.CreateGraphics
         cb_Conway.DropDownWidth = PublicFunction.getComboboxDropDownWidth(dt_Combo, cb_Conway, grac)
 
-        CB_Meter.DropDownWidth = PublicFunction.getComboboxDropDownWidth_1(CB_Meter, grac)
+        CB_Meter.DropDownWidth = PublicFunction.getComboboxDropDownWidth(CB_Meter, grac)
         grac.Dispose()
         PB_MeterPicture.BackgroundImageLayout = ImageLayout.Stretch
 

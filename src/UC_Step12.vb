@@ -39,7 +39,7 @@ Public Class UC_Step12
     ''' Refills the picker from the profile.
     ''' </summary>
     Public Sub reload()
-        UC_Meter1.UC_Meter_Load_1()
+        UC_Meter1.loadFromProfile()
         checkUI()
     End Sub
 

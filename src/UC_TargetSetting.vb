@@ -43,7 +43,7 @@ Public Class UC_TargetSetting
             If bitMPShow.Substring(bitMPShow.Length - 1 - i, 1) = "1" Then
                 Dim meterMeasure As GetDBData.Meter_Measure = PublicFunction.DB2LocalResource("MPShow", i)
                 For j As Integer = 0 To 2
-                    Dim m As GetDBData.Meter_Measure = PublicFunction.DB2LocalResource_2(meterMeasure.measureType, j, b)
+                    Dim m As GetDBData.Meter_Measure = PublicFunction.DB2LocalResource_Variant(meterMeasure.measureType, j, b)
                     If Not String.IsNullOrEmpty(m.Name) Then
                         Dim keys As DataTable = getProfileKeys(m.measureType)
                         dt_Target.Rows.Add(m.measureType, m.Name, PublicFunction.dr_Now_UserProfile(keys.Rows(1)("Name").ToString).ToString, PublicFunction.dr_Now_UserProfile(keys.Rows(2)("Name").ToString).ToString)

@@ -43,9 +43,9 @@ Public Class RuleTests
         Dim chol As GetDBData.Meter_Measure = PublicFunction.DB2LocalResource("MPShow", 2)
         Assert.Equal({GetDBData.MeasureType.CHOL, "Cholesterol"}, {chol.measureType, chol.Name})
         Assert.Equal(String.Empty, PublicFunction.DB2LocalResource("MPShow", 7).Name)
-        Assert.Equal(19, PublicFunction.DB2LocalResource_2(GetDBData.MeasureType.Ketone, 1, False).measureType)
-        Assert.Equal(GetDBData.MeasureType.HCT_PC, PublicFunction.DB2LocalResource_2(GetDBData.MeasureType.HCT, 2, False).measureType)
-        Assert.Equal(String.Empty, PublicFunction.DB2LocalResource_2(GetDBData.MeasureType.Glucose, 3, False).Name)
+        Assert.Equal(19, PublicFunction.DB2LocalResource_Variant(GetDBData.MeasureType.Ketone, 1, False).measureType)
+        Assert.Equal(GetDBData.MeasureType.HCT_PC, PublicFunction.DB2LocalResource_Variant(GetDBData.MeasureType.HCT, 2, False).measureType)
+        Assert.Equal(String.Empty, PublicFunction.DB2LocalResource_Variant(GetDBData.MeasureType.Glucose, 3, False).Name)
     End Sub
 
     <Fact>
