@@ -9,7 +9,6 @@ Public Class MainForm
     Public Shared APP_Title As String = "Teldalor"
     Public Shared BLE_win As TeldaLor.BLE_PcLink.Connection.BLEConnection
     Public Shared PCL_Connect As PCLinkLib_Connect
-    Public Shared ReadOnly Property [Default] As MainForm
 
     Friend tabControl1 As TabControl
     Friend MeterSet As UC_MeterSet
@@ -25,7 +24,6 @@ Public Class MainForm
     End Sub
 
     Public Sub New()
-        _Default = Me
         PublicFunction.LoadData()
         BLE_win = New TeldaLor.BLE_PcLink.Connection.BLEConnection
         PCL_Connect = New PCLinkLib_Connect

@@ -975,9 +975,9 @@ Partial Public Class PCLinkLib_Connect
         ClearRecord = True
         If bMultiUser Then
             ' SUserNo is saved before the clear, so it stays 1 even when the clear fails.
-            My.Settings.Default.SUserNo = 1
-            My.Settings.Default.Save()
-            ClearRecord = clearMemory(Convert.ToByte(My.Settings.Default.SUserNo))
+            My.Settings.SUserNo = 1
+            My.Settings.Save()
+            ClearRecord = clearMemory(Convert.ToByte(My.Settings.SUserNo))
             disConnect()
         Else
             ClearRecord = clearMemory(0)
@@ -1072,7 +1072,7 @@ Partial Public Class PCLinkLib_Connect
                 R = False
             End If
         Else
-            MessageBox.Show(MainForm.Default.rm.GetString("Msg_ComError"), MainForm.APP_Title)
+            MessageBox.Show(MainForm.rm.GetString("Msg_ComError"), MainForm.APP_Title)
             R = False
         End If
         disConnect()
@@ -1237,10 +1237,10 @@ Partial Public Class PCLinkLib_Connect
                 ' total as a library error. Both return Nothing before the progress form is shown,
                 ' so nothing needs closing.
                 If UserRecord = 0 OrElse UserRecord = &HFFFF Then
-                    MessageBox.Show(MainForm.Default.rm.GetString("Msg_NoDataInMeter"), MainForm.APP_Title)
+                    MessageBox.Show(MainForm.rm.GetString("Msg_NoDataInMeter"), MainForm.APP_Title)
                     Return Nothing
                 ElseIf UserRecord < 0 Then
-                    MessageBox.Show(MainForm.Default.rm.GetString("Msg_DllError"), MainForm.APP_Title)
+                    MessageBox.Show(MainForm.rm.GetString("Msg_DllError"), MainForm.APP_Title)
                     Return Nothing
                 End If
 
@@ -1267,7 +1267,7 @@ Partial Public Class PCLinkLib_Connect
                         UserRecord1 = UserRecord2
                     End If
                     While recordIndex < UserRecord1
-                        DownLoadState.setContent(MainForm.Default.rm.GetString("Download") & "...")
+                        DownLoadState.setContent(MainForm.rm.GetString("Download") & "...")
 
                         newRow = dt_DownLoadData.NewRow
                         ' Defaults for columns no record type fills. PMeasuredStatus and
@@ -1358,7 +1358,7 @@ Partial Public Class PCLinkLib_Connect
                                 readRecordStatus = False
                             End If
                         Else
-                            MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
+                            MessageBox.Show(MainForm.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
                             ' Exit While ends only the current user's loop; the For then goes on
                             ' to user 2.
                             Exit While
@@ -1367,7 +1367,7 @@ Partial Public Class PCLinkLib_Connect
                         If readRecordStatus Then
                             dt_DownLoadData.Rows.Add(newRow)
                         Else
-                            MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
+                            MessageBox.Show(MainForm.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
                             Exit While
                         End If
                         recordIndex += 1
@@ -1385,10 +1385,10 @@ Partial Public Class PCLinkLib_Connect
                 ' Same rules for a single user. storedRecords keeps the uncapped count for the merge
                 ' logic below.
                 If UserRecord = 0 OrElse UserRecord = &HFFFF Then
-                    MessageBox.Show(MainForm.Default.rm.GetString("Msg_NoDataInMeter"), MainForm.APP_Title)
+                    MessageBox.Show(MainForm.rm.GetString("Msg_NoDataInMeter"), MainForm.APP_Title)
                     Return Nothing
                 ElseIf UserRecord < 0 Then
-                    MessageBox.Show(MainForm.Default.rm.GetString("Msg_DllError"), MainForm.APP_Title)
+                    MessageBox.Show(MainForm.rm.GetString("Msg_DllError"), MainForm.APP_Title)
                     Return Nothing
                 End If
 
@@ -1418,7 +1418,7 @@ Partial Public Class PCLinkLib_Connect
                     ' The maximum is set again on every pass because a merge can raise UserRecord
                     ' while the loop runs.
                     DownLoadState.ProgressBar1.Maximum = UserRecord
-                    DownLoadState.setContent(MainForm.Default.rm.GetString("Download") & "...")
+                    DownLoadState.setContent(MainForm.rm.GetString("Download") & "...")
 
                     newRow = dt_DownLoadData.NewRow
                     newRow.Item("UserNo") = 0
@@ -1494,14 +1494,14 @@ Partial Public Class PCLinkLib_Connect
                                 readRecordStatus = False
                             End If
                         Else
-                            MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
+                            MessageBox.Show(MainForm.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
                             Exit While
                         End If
 
                         If readRecordStatus Then
                             dt_DownLoadData.Rows.Add(newRow)
                         Else
-                            MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
+                            MessageBox.Show(MainForm.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
                             Exit While
                         End If
 
@@ -1598,14 +1598,14 @@ Partial Public Class PCLinkLib_Connect
                                 readRecordStatus = False
                             End If
                         Else
-                            MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
+                            MessageBox.Show(MainForm.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
                             Exit While
                         End If
 
                         If readRecordStatus Then
                             dt_DownLoadData.Rows.Add(newRow)
                         Else
-                            MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
+                            MessageBox.Show(MainForm.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
                             Exit While
                         End If
 
@@ -1652,7 +1652,7 @@ Partial Public Class PCLinkLib_Connect
         Catch ex As Exception
             ' Any exception, including a failed cast or parse, shows one message, closes the link
             ' and returns Nothing. Rows read so far are discarded.
-            MessageBox.Show(MainForm.Default.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
+            MessageBox.Show(MainForm.rm.GetString("Msg_ReadMeterData"), MainForm.APP_Title)
             disConnect()
             DownLoadState.Close()
             Return Nothing
@@ -1676,7 +1676,7 @@ Partial Public Class PCLinkLib_Connect
                 R = False
             End If
         Else
-            MessageBox.Show(MainForm.Default.rm.GetString("Msg_ComError"), MainForm.APP_Title)
+            MessageBox.Show(MainForm.rm.GetString("Msg_ComError"), MainForm.APP_Title)
             R = False
         End If
         disConnect()
@@ -1745,7 +1745,7 @@ Partial Public Class PCLinkLib_Connect
         If bSuccessful Then
             Call ReadBGTarget_no_Connect()
         Else
-            MessageBox.Show(MainForm.Default.rm.GetString("Msg_ComError"), MainForm.APP_Title)
+            MessageBox.Show(MainForm.rm.GetString("Msg_ComError"), MainForm.APP_Title)
         End If
         disConnect()
         Return bSuccessful
@@ -1982,7 +1982,7 @@ Partial Public Class PCLinkLib_Connect
             Dim port As String = ""
             Dim bSuccessful As Boolean = ConnectMeter(sMeterMAC_ComPort, MeterID, port)
             If Not bSuccessful Then
-                MessageBox.Show(MainForm.Default.rm.GetString("Msg_ComError"), MainForm.APP_Title)
+                MessageBox.Show(MainForm.rm.GetString("Msg_ComError"), MainForm.APP_Title)
             ElseIf connectWay = Connectby.cable OrElse connectWay = Connectby.V2_3 Then
                 Dim tmpMeterInfo = myMeter.GetMeterInfo
                 If Not tmpMeterInfo.ProjectNo.StartsWith("4") Then
